@@ -8,7 +8,9 @@ Public Class frmMain
     Private WithEvents statustmr As New Timer
 
     Private Sub btnTo_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnTo.Click
-        picContacts.Focus()
+        ' A PictureBox can't take the focus, so the picker is opened here and the focus given to its list.
+        picContacts_GotFocus(Nothing, Nothing)
+        lstContacts.Focus()
     End Sub
 
     Private Sub frmMain_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
@@ -181,11 +183,11 @@ Public Class frmMain
         uid2 = InputBox("Mobile number?", "User ID", uid)
 
         ' Cancelling either prompt returns before Login, so nothing is sent to the account.
-        If uid2 Is Nothing Then Exit Sub
+        If uid2 = "" Then Exit Sub
 
         pwd = InputBox("Password for """ & uid2 & """?", "Password")
 
-        If pwd Is Nothing Then Exit Sub
+        If pwd = "" Then Exit Sub
 
         mnu_err = sms.Login(uid2, pwd)
 
