@@ -96,8 +96,8 @@ Module Portal
                     Loop
                 End Using
             End Using
-        Catch ex As IOException
-            ' The client closed the connection.
+        Catch ex As Exception
+            ' The client closed the connection or broke off the handshake; this one connection ends.
         End Try
     End Sub
 
