@@ -1,6 +1,7 @@
 Imports System.Net
 Imports System.Text
 Imports System.IO
+Imports System.Security.Cryptography
 
 
 
@@ -193,6 +194,7 @@ Public Class xtraSMS
             hwr.KeepAlive = True
             hwr.Headers.Add(HttpRequestHeader.AcceptCharset, "ISO-8859-1,utf-8;q=0.7,*;q=0.7")
             hwr.Headers.Add(HttpRequestHeader.AcceptEncoding, "gzip,deflate")
+            hwr.AutomaticDecompression = DecompressionMethods.GZip Or DecompressionMethods.Deflate
             hwr.Headers.Add(HttpRequestHeader.AcceptLanguage, "en-us,en;q=0.5")
             hwr.Headers.Add(HttpRequestHeader.KeepAlive, "300")
             hwr.Headers.Add(HttpRequestHeader.Cookie, GetCookies())
@@ -220,11 +222,13 @@ Public Class xtraSMS
             End If
 
             html = New StreamReader(result.GetResponseStream).ReadToEnd
+            result.GetResponseStream.Close()
 
         Catch we As WebException
             If we.Status = WebExceptionStatus.ProtocolError Then
                 If result Is Nothing Then
                     result = DirectCast(we.Response, HttpWebResponse)
+                    result.GetResponseStream.Close()
                 End If
             End If
             Return Nothing
@@ -264,6 +268,7 @@ Public Class xtraSMS
             hwr.KeepAlive = True
             hwr.Headers.Add(HttpRequestHeader.AcceptCharset, "ISO-8859-1,utf-8;q=0.7,*;q=0.7")
             hwr.Headers.Add(HttpRequestHeader.AcceptEncoding, "gzip,deflate")
+            hwr.AutomaticDecompression = DecompressionMethods.GZip Or DecompressionMethods.Deflate
             hwr.Headers.Add(HttpRequestHeader.AcceptLanguage, "en-us,en;q=0.5")
             hwr.Headers.Add(HttpRequestHeader.KeepAlive, "300")
             hwr.Headers.Add(HttpRequestHeader.Cookie, GetCookies())
@@ -281,13 +286,16 @@ Public Class xtraSMS
             End If
 
             html = New StreamReader(result.GetResponseStream).ReadToEnd
+            result.GetResponseStream.Close()
 
         Catch we As WebException
             If we.Status = WebExceptionStatus.ProtocolError Then
                 If result Is Nothing Then
                     result = DirectCast(we.Response, HttpWebResponse)
+                    result.GetResponseStream.Close()
                 End If
             End If
+            Return Nothing
         Catch ex As Exception
             Return Nothing
         Finally
@@ -367,7 +375,7 @@ Public Class xtraSMS
                 Dim credfs As New FileStream(_cred_file, FileMode.Create, FileAccess.Write)
                 Dim credsr As New StreamWriter(credfs)
                 credsr.WriteLine(userid)
-                credsr.WriteLine(password)
+                credsr.WriteLine(Convert.ToBase64String(ProtectedData.Protect(Encoding.UTF8.GetBytes(password), Nothing, DataProtectionScope.CurrentUser)))
                 credsr.Close()
                 credfs.Close()
             End If
@@ -752,6 +760,11 @@ Public Class xtraSMS
             Dim credsr As New StreamReader(credfs)
             _userid = credsr.ReadLine()
             _password = credsr.ReadLine()
+            Try
+                ' The password is kept encrypted for this user; a file from before that holds it as typed.
+                _password = Encoding.UTF8.GetString(ProtectedData.Unprotect(Convert.FromBase64String(_password), Nothing, DataProtectionScope.CurrentUser))
+            Catch ex As Exception
+            End Try
             credsr.Close()
             credfs.Close()
         End If

@@ -162,7 +162,7 @@ Public Class frmMain
             ' It runs on the UI thread, so the form does not respond meanwhile.
             If s > 0 Then Threading.Thread.Sleep(5000)
             err_code = sms.SendSMS(services(s), txtText.Text, False)
-            If err_code <> 0 Then errors.Append("SMS to '" & services(s) & "' failed: " & err_code.ToString)
+            If err_code <> 0 Then errors.AppendLine("SMS to '" & services(s) & "' failed: " & err_code.ToString)
         Next
 
         sms.Logout()

@@ -1,6 +1,7 @@
 Imports System.Text
 Imports System.Net
 Imports System.IO
+Imports System.Security.Cryptography
 
 Public Class xtraSMS
 
@@ -27,6 +28,9 @@ Public Class xtraSMS
 
     Private _cred_path As String = ""
     Private _cred_file As String = ""
+
+    'Session cookies from the login, sent with the later requests
+    Private _cookies As New CookieContainer
 
     'Read the number of remaining SMS from login-response-html
     Private Const xtra_login_sms_tag As String = "<span id=""CobYouthMMSSMSKonto_lblGuthaben"">"
@@ -93,6 +97,11 @@ Public Class xtraSMS
 
             _userid = rs.ReadLine()
             _password = rs.ReadLine()
+            Try
+                'The password is kept encrypted for this user; a file from before that holds it as typed
+                _password = Encoding.UTF8.GetString(ProtectedData.Unprotect(Convert.FromBase64String(_password), Nothing, DataProtectionScope.CurrentUser))
+            Catch ex As Exception
+            End Try
 
             rs.Close()
             f.Close()
@@ -136,6 +145,7 @@ Public Class xtraSMS
             Return 3
         Else
             Dim response As String = New StreamReader(res.GetResponseStream()).ReadToEnd
+            res.Close()
             UpdateStatus(SMSStatus.Checking_login_result)
             Dim numsms As Integer = ExtractNumSMS(response)
             _loggedon = (numsms >= 0)
@@ -150,7 +160,7 @@ Public Class xtraSMS
                     Dim ws As StreamWriter = New StreamWriter(f)
 
                     ws.WriteLine(userid)
-                    ws.WriteLine(password)
+                    ws.WriteLine(Convert.ToBase64String(ProtectedData.Protect(Encoding.UTF8.GetBytes(password), Nothing, DataProtectionScope.CurrentUser)))
 
                     ws.Close()
                     f.Close()
@@ -216,6 +226,7 @@ Public Class xtraSMS
             Return 11
         Else
             Dim response As String = New StreamReader(res.GetResponseStream()).ReadToEnd
+            res.Close()
             UpdateStatus(SMSStatus.Checking_send_result)
             Dim numsms As Integer = ExtractNumSMS(response)
             If numsms >= 0 Then
@@ -248,6 +259,7 @@ Public Class xtraSMS
             ' Prepare web request...
             Dim myRequest As HttpWebRequest = DirectCast(WebRequest.Create(uri), HttpWebRequest)
             myRequest.Method = "POST"
+            myRequest.CookieContainer = _cookies
             myRequest.ContentType = contenttype
             myRequest.ContentLength = byteData.Length
             myRequest.AllowWriteStreamBuffering = False
@@ -300,6 +312,7 @@ Public Class xtraSMS
             ' Prepare web request...
             myRequest = DirectCast(WebRequest.Create(remoteAddress), HttpWebRequest)
             myRequest.Method = "GET"
+            myRequest.CookieContainer = _cookies
             myRequest.Timeout = 40000
 
             Dim response As HttpWebResponse = DirectCast(myRequest.GetResponse(), HttpWebResponse)

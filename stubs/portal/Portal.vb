@@ -1,9 +1,11 @@
 ' Stand-in for the carrier's web portal, which is gone. The programs reach it through http_proxy:
 ' it answers their CONNECT, speaks TLS with the certificate that make-cert.sh makes, and serves the
 ' pages that both xtraSMS classes ask for, all in memory, for one account given when it starts.
+' A login starts a session, kept in a cookie, and pages are gzip-compressed for a client that asks so.
 ' It prints one line for each thing it does.
 ' Usage: Portal.exe USERID PASSWORD MESSAGES [PORT]   (PORT: 8080 when not given)
 Imports System.IO
+Imports System.IO.Compression
 Imports System.Net
 Imports System.Net.Security
 Imports System.Net.Sockets
@@ -19,6 +21,7 @@ Module Portal
     Private _userid, _password As String
     Private _balance As Integer
     Private _loggedon As Boolean = False
+    Private ReadOnly _sessions As New HashSet(Of String)
     Private ReadOnly _pictures As New List(Of Picture)
     Private _nextid As Integer = 1000
     Private _upload As Byte()
@@ -76,15 +79,26 @@ Module Portal
                         Dim req As Request = ReadRequest(ssl)
                         If req Is Nothing Then Exit Do
                         Dim location As String = Nothing
+                        Dim session As String = Nothing
                         Dim html As String
                         SyncLock _pictures
-                            html = Handle(req, location)
+                            html = Handle(req, location, session)
                         End SyncLock
                         Dim body As Byte() = Encoding.UTF8.GetBytes(html)
+                        Dim gzip As Boolean = Header(req, "Accept-Encoding").ToLower.Contains("gzip")
+                        If gzip Then
+                            Dim packed As New MemoryStream
+                            Using zip As New GZipStream(packed, CompressionMode.Compress)
+                                zip.Write(body, 0, body.Length)
+                            End Using
+                            body = packed.ToArray
+                        End If
                         Dim keepalive As Boolean = If(req.Version = "HTTP/1.0", Header(req, "Connection").ToLower = "keep-alive", Header(req, "Connection").ToLower <> "close")
                         Dim sb As New StringBuilder
                         sb.Append(req.Version & If(location Is Nothing, " 200 OK", " 302 Found") & vbCrLf)
                         If location IsNot Nothing Then sb.Append("Location: " & location & vbCrLf)
+                        If session IsNot Nothing Then sb.Append("Set-Cookie: SessionId=" & session & "; path=/" & vbCrLf)
+                        If gzip Then sb.Append("Content-Encoding: gzip" & vbCrLf)
                         sb.Append("Content-Type: text/html; charset=utf-8" & vbCrLf)
                         sb.Append("Content-Length: " & body.Length & vbCrLf)
                         sb.Append("Connection: " & If(keepalive, "keep-alive", "close") & vbCrLf & vbCrLf)
@@ -186,13 +200,15 @@ Module Portal
         Return -1
     End Function
 
-    ''' <summary>Serves one request; sets location for a redirect.</summary>
-    Private Function Handle(ByVal req As Request, ByRef location As String) As String
+    ''' <summary>Serves one request; sets location for a redirect, session for a new session cookie.</summary>
+    Private Function Handle(ByVal req As Request, ByRef location As String, ByRef session As String) As String
         Dim page As String = req.Path.Substring(req.Path.LastIndexOf("/"c) + 1)
+        _loggedon = _sessions.Contains(Regex.Match(Header(req, "Cookie"), "SessionId=(\w+)").Groups(1).Value)
 
         If req.Method = "POST" AndAlso req.Query = "login" AndAlso (page = "youth_zone_home-de.aspx" OrElse page = "sms_senden-de.aspx") Then
             Dim uid As String = Field(req, "isiwebuserid")
             _loggedon = (uid = _userid AndAlso Field(req, "isiwebpasswd") = _password)
+            If _loggedon Then session = Guid.NewGuid.ToString("N") : _sessions.Add(session)
             Console.WriteLine("login {0}: {1}", If(_loggedon, "accepted", "refused"), uid)
             Return Html("Login")
         End If
