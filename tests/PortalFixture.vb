@@ -15,13 +15,14 @@ Public Class PortalFixture
     Public Const UserId As String = "0791234567"
     Public Const Password As String = "secret"
     Public ReadOnly ConfigHome As String = Path.Combine(Path.GetTempPath(), "xtrasms-tests-" & Guid.NewGuid.ToString("N"))
+    Public ReadOnly Credentials As String = Path.Combine(ConfigHome, "xtrasms", "credentials.txt")
     Private ReadOnly _portal As Process
     Private ReadOnly _output As New List(Of String)
 
     Public Sub New()
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", ConfigHome)
-        Directory.CreateDirectory(Path.Combine(ConfigHome, "xtrasms"))
-        File.WriteAllLines(Path.Combine(ConfigHome, "xtrasms", "credentials.txt"), {UserId, Password})
+        Directory.CreateDirectory(Path.GetDirectoryName(Credentials))
+        File.WriteAllLines(Credentials, {UserId, Password})
 
         Dim root As String = AppDomain.CurrentDomain.BaseDirectory
         Do Until Directory.Exists(Path.Combine(root, "stubs"))

@@ -4,11 +4,9 @@ Imports Xunit
 <Collection("portal")>
 Public Class PortalTests
     Private ReadOnly _portal As PortalFixture
-    Private ReadOnly _credentials As String
 
     Public Sub New(ByVal portal As PortalFixture)
         _portal = portal
-        _credentials = Path.Combine(portal.ConfigHome, "xtrasms", "credentials.txt")
     End Sub
 
     Private Function LoggedIn() As ConsoleApplication1.xtraSMS
@@ -27,12 +25,12 @@ Public Class PortalTests
 
     <Fact>
     Public Sub LoginGivesTheBalanceAndRefusesAWrongPassword()
-        File.WriteAllLines(_credentials, {PortalFixture.UserId, "old"})
+        File.WriteAllLines(_portal.Credentials, {PortalFixture.UserId, "old"})
         Dim sms As ConsoleApplication1.xtraSMS = LoggedIn()
         Assert.True(sms.Logged_On)
         Assert.True(sms.Num_SMS > 0)
         Assert.True(_portal.Saw("login accepted: " & PortalFixture.UserId))
-        Assert.DoesNotContain(PortalFixture.Password, File.ReadAllText(_credentials))
+        Assert.DoesNotContain(PortalFixture.Password, File.ReadAllText(_portal.Credentials))
         Assert.Equal(PortalFixture.Password, New ConsoleApplication1.xtraSMS().Password)
 
         Assert.Equal(4, New ConsoleApplication1.xtraSMS().Login(PortalFixture.UserId, "wrong"))
@@ -82,10 +80,10 @@ Public Class PortalTests
 
     <Fact>
     Public Sub WindowClassLogsInAndSendsSMS()
-        File.WriteAllLines(_credentials, {PortalFixture.UserId, "old"})
+        File.WriteAllLines(_portal.Credentials, {PortalFixture.UserId, "old"})
         Dim sms As New xtrasms.xtraSMS
         Assert.Equal(0, sms.Login(PortalFixture.UserId, PortalFixture.Password))
-        Assert.DoesNotContain(PortalFixture.Password, File.ReadAllText(_credentials))
+        Assert.DoesNotContain(PortalFixture.Password, File.ReadAllText(_portal.Credentials))
         Assert.Equal(PortalFixture.Password, New xtrasms.xtraSMS().Password)
         Dim before As Integer = sms.Num_SMS
         Assert.Equal(0, sms.SendSMS("+41791112233", "Hello from 002"))
