@@ -22,7 +22,7 @@ Partial Class frmMain
     Friend WithEvents btnContactsOK As System.Windows.Forms.Button
     Friend WithEvents lstContacts As System.Windows.Forms.ListBox
     Friend WithEvents mnuSend As System.Windows.Forms.MenuItem
-    Friend WithEvents MenuItem3 As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuMenu As System.Windows.Forms.MenuItem
     Friend WithEvents mnuExit As System.Windows.Forms.MenuItem
     Friend WithEvents mnuCredentials As System.Windows.Forms.MenuItem
     Friend WithEvents mnuMessagesLeft As System.Windows.Forms.MenuItem
@@ -40,7 +40,7 @@ Partial Class frmMain
     Private Sub InitializeComponent()
         Me.mainMenu1 = New System.Windows.Forms.MainMenu
         Me.mnuSend = New System.Windows.Forms.MenuItem
-        Me.MenuItem3 = New System.Windows.Forms.MenuItem
+        Me.mnuMenu = New System.Windows.Forms.MenuItem
         Me.mnuExit = New System.Windows.Forms.MenuItem
         Me.mnuCredentials = New System.Windows.Forms.MenuItem
         Me.mnuMessagesLeft = New System.Windows.Forms.MenuItem
@@ -61,18 +61,18 @@ Partial Class frmMain
         'mainMenu1
         '
         Me.mainMenu1.MenuItems.Add(Me.mnuSend)
-        Me.mainMenu1.MenuItems.Add(Me.MenuItem3)
+        Me.mainMenu1.MenuItems.Add(Me.mnuMenu)
         '
         'mnuSend
         '
         Me.mnuSend.Text = "Send"
         '
-        'MenuItem3
+        'mnuMenu
         '
-        Me.MenuItem3.MenuItems.Add(Me.mnuExit)
-        Me.MenuItem3.MenuItems.Add(Me.mnuCredentials)
-        Me.MenuItem3.MenuItems.Add(Me.mnuMessagesLeft)
-        Me.MenuItem3.Text = "Menu"
+        Me.mnuMenu.MenuItems.Add(Me.mnuExit)
+        Me.mnuMenu.MenuItems.Add(Me.mnuCredentials)
+        Me.mnuMenu.MenuItems.Add(Me.mnuMessagesLeft)
+        Me.mnuMenu.Text = "Menu"
         '
         'mnuExit
         '

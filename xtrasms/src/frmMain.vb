@@ -30,7 +30,7 @@ Public Class frmMain
 
         sms.Status_Callback = New xtraSMS.Status_Delegate(AddressOf UpdateStatus)
 
-        lblChars.Text = "0 / " + CStr(454)
+        lblChars.Text = "0 / " + CStr(xtraSMS.SMS_Max_Length)
 
     End Sub
 
@@ -143,13 +143,13 @@ Public Class frmMain
     End Sub
 
     Private Sub mnuSend_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuSend.Click
-        Dim services As String()
+        Dim numbers As String()
         Dim err_code As Integer
         Dim errors As New StringBuilder
 
-        services = GetNumbers(txtTo.Text)
+        numbers = GetNumbers(txtTo.Text)
 
-        If services.Length = 0 Then
+        If numbers.Length = 0 Then
             MessageBox.Show("Please enter a valid phone number.", "No recipient")
             Exit Sub
         ElseIf txtText.Text.Trim.Length = 0 Then
@@ -157,12 +157,12 @@ Public Class frmMain
             Exit Sub
         End If
 
-        For s As Integer = 0 To services.Length - 1
+        For s As Integer = 0 To numbers.Length - 1
             ' This waits 5 s before each recipient after the first, so three recipients add 10 s.
             ' It runs on the UI thread, so the form does not respond meanwhile.
             If s > 0 Then Threading.Thread.Sleep(5000)
-            err_code = sms.SendSMS(services(s), txtText.Text, False)
-            If err_code <> 0 Then errors.AppendLine("SMS to '" & services(s) & "' failed: " & err_code.ToString)
+            err_code = sms.SendSMS(numbers(s), txtText.Text, False)
+            If err_code <> 0 Then errors.AppendLine("SMS to '" & numbers(s) & "' failed: " & err_code.ToString)
         Next
 
         sms.Logout()
@@ -246,10 +246,10 @@ Public Class frmMain
     End Sub
 
     Private Sub txtText_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtText.TextChanged
-        lblChars.Text = txtText.Text.Length.ToString & " / " & CStr(454)
-        If txtText.Text.Length > 454 Then
+        lblChars.Text = txtText.Text.Length.ToString & " / " & xtraSMS.SMS_Max_Length
+        If txtText.Text.Length > xtraSMS.SMS_Max_Length Then
             lblChars.ForeColor = Color.Red
-        ElseIf txtText.Text.Length > 134 Then
+        ElseIf txtText.Text.Length > xtraSMS.SMS_Single_Max_Length Then
             lblChars.ForeColor = Color.DarkOrange
         Else
             lblChars.ForeColor = Color.Black

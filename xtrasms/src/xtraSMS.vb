@@ -112,12 +112,12 @@ Public Class xtraSMS
     Public Function Login(Optional ByVal userid As String = "", Optional ByVal password As String = "") As Integer
 
         UpdateStatus(SMSStatus.Validating_credentials)
-        Dim new_userid As Boolean = False
+        Dim new_credentials As Boolean = False
         If userid.Length = 0 Then
             userid = _userid
         Else
             If _userid <> userid Then
-                new_userid = True
+                new_credentials = True
                 _userid = userid
             End If
         End If
@@ -125,7 +125,7 @@ Public Class xtraSMS
             password = _password
         Else
             If _password <> password Then
-                new_userid = True
+                new_credentials = True
                 _password = password
             End If
         End If
@@ -151,7 +151,7 @@ Public Class xtraSMS
             _loggedon = (numsms >= 0)
             If _loggedon Then
                 _numsms = numsms
-                If new_userid Then
+                If new_credentials Then
                     'Store new credentials
                     If Not Directory.Exists(_cred_path) Then
                         Directory.CreateDirectory(_cred_path)
@@ -253,8 +253,7 @@ Public Class xtraSMS
     Private Function SendPOST(ByVal uri As String, ByVal data As String, Optional ByRef binary As Byte() = Nothing, Optional ByVal contenttype As String = "application/x-www-form-urlencoded", Optional ByVal RecursiveCall As Boolean = False) As System.Net.HttpWebResponse
         Dim response As HttpWebResponse = Nothing
         Try
-            Dim encoding As New UTF8Encoding
-            Dim byteData As Byte() = encoding.GetBytes(data)
+            Dim byteData As Byte() = Encoding.UTF8.GetBytes(data)
 
             ' Prepare web request...
             Dim myRequest As HttpWebRequest = DirectCast(WebRequest.Create(uri), HttpWebRequest)
