@@ -318,8 +318,7 @@ Public Class xtraSMS
 
 
     Public Function Login(Optional ByVal userid As String = "", Optional ByVal password As String = "") As Integer
-        Dim loginUri As String = xtra_login_static
-        Dim sBuilder As New StringBuilder(loginUri)
+        Dim sBuilder As New StringBuilder(xtra_login_static)
         Dim ret As Integer
         Dim html As String = ""
         Dim res As HttpWebResponse
@@ -373,10 +372,10 @@ Public Class xtraSMS
                     Directory.CreateDirectory(_cred_path)
                 End If
                 Dim credfs As New FileStream(_cred_file, FileMode.Create, FileAccess.Write)
-                Dim credsr As New StreamWriter(credfs)
-                credsr.WriteLine(userid)
-                credsr.WriteLine(Convert.ToBase64String(ProtectedData.Protect(Encoding.UTF8.GetBytes(password), Nothing, DataProtectionScope.CurrentUser)))
-                credsr.Close()
+                Dim credsw As New StreamWriter(credfs)
+                credsw.WriteLine(userid)
+                credsw.WriteLine(Convert.ToBase64String(ProtectedData.Protect(Encoding.UTF8.GetBytes(password), Nothing, DataProtectionScope.CurrentUser)))
+                credsw.Close()
                 credfs.Close()
             End If
 
@@ -394,8 +393,7 @@ Public Class xtraSMS
     End Sub
     Public Function SendSMS(ByVal receiver As String, ByVal text As String, Optional ByVal autologout As Boolean = True) As Integer
         'result <> 0 => error
-        Dim sms_uri As String = xtra_sms_static
-        Dim sBuilder As New StringBuilder(sms_uri)
+        Dim sBuilder As New StringBuilder(xtra_sms_static)
         Dim ret As Integer
         Dim html As String = ""
         Dim res As HttpWebResponse
@@ -494,7 +492,7 @@ Public Class xtraSMS
         'extract num sms
         ret = ExtractNumSMS(html)
         If ret >= 0 Then
-            If ret <> _numsms - (1) Then
+            If ret <> _numsms - 1 Then
                 result = 35
             End If
             _numsms = ret
@@ -521,7 +519,7 @@ Public Class xtraSMS
         Try
             Dim fi As New FileInfo(filename)
 
-            Dim ms As New StringBuilder
+            Dim formdata As New StringBuilder
             Dim html As String = ""
             Dim randomboundary As String = ("----------------" + Environment.TickCount.ToString)
             Dim res As HttpWebResponse
@@ -564,12 +562,12 @@ Public Class xtraSMS
 
             'multipart/form-data
 
-            ms.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""__VIEWSTATE_SCM""" + vbCrLf + vbCrLf + "4" + vbCrLf)
-            ms.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""__VIEWSTATE""" + vbCrLf + vbCrLf + "" + vbCrLf)
-            ms.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""COBControl29466:BtnWeiter""" + vbCrLf + vbCrLf + "Weiter" + vbCrLf)
-            ms.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""FooterControl:hidNavigationName""" + vbCrLf + vbCrLf + "Eigene Bilder" + vbCrLf)
-            ms.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""FooterControl:hidMailToFriendUrl""" + vbCrLf + vbCrLf + "youth/eigene_bilder-de.aspx" + vbCrLf)
-            ms.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""COBControl29466:FileInputBox""; filename=""" + fi.Name + """" + vbCrLf + "Content-type: image/jpeg" + vbCrLf + vbCrLf)
+            formdata.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""__VIEWSTATE_SCM""" + vbCrLf + vbCrLf + "4" + vbCrLf)
+            formdata.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""__VIEWSTATE""" + vbCrLf + vbCrLf + "" + vbCrLf)
+            formdata.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""COBControl29466:BtnWeiter""" + vbCrLf + vbCrLf + "Weiter" + vbCrLf)
+            formdata.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""FooterControl:hidNavigationName""" + vbCrLf + vbCrLf + "Eigene Bilder" + vbCrLf)
+            formdata.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""FooterControl:hidMailToFriendUrl""" + vbCrLf + vbCrLf + "youth/eigene_bilder-de.aspx" + vbCrLf)
+            formdata.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""COBControl29466:FileInputBox""; filename=""" + fi.Name + """" + vbCrLf + "Content-type: image/jpeg" + vbCrLf + vbCrLf)
 
             filestream = New FileStream(filename, FileMode.Open, FileAccess.Read)
 
@@ -584,7 +582,7 @@ Public Class xtraSMS
             step_p = step_p + 1
 
             UpdateStatus(SMSStatus.Uploading_file)
-            res = SendPOST("https://www.swisscom-mobile.ch/youth/eigene_bilder-de.aspx?ffredir=true", html, "https://www.swisscom-mobile.ch/youth/eigene_bilder-de.aspx?ffredir=true", ms.ToString, filedata, "multipart/form-data; boundary=" + randomboundary)
+            res = SendPOST("https://www.swisscom-mobile.ch/youth/eigene_bilder-de.aspx?ffredir=true", html, "https://www.swisscom-mobile.ch/youth/eigene_bilder-de.aspx?ffredir=true", formdata.ToString, filedata, "multipart/form-data; boundary=" + randomboundary)
             If res Is Nothing Then
                 Return step_p
             End If
@@ -631,7 +629,7 @@ Public Class xtraSMS
 
     End Function
     Public Function DeleteImage(ByVal ImageIndex As Integer) As Integer
-        Dim ms As New StringBuilder
+        Dim formdata As New StringBuilder
         Dim randomboundary As String = ("----------------" + Environment.TickCount.ToString)
         Dim res As HttpWebResponse
         Dim step_p = 30
@@ -655,16 +653,16 @@ Public Class xtraSMS
         End If
         step_p = step_p + 1
 
-        ms.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""__VIEWSTATE_SCM""" + vbCrLf + vbCrLf + "8" + vbCrLf)
-        ms.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""__VIEWSTATE""" + vbCrLf + vbCrLf + "" + vbCrLf)
-        ms.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""COBControl29466:FileInputBox""; filename=""""" + vbCrLf + "Content-type: application/octet-stream" + vbCrLf + vbCrLf + "" + vbCrLf)
-        ms.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""COBControl29477:lstMyImages:_ctl" + ImageIndex.ToString() + ":btnImage.x""" + vbCrLf + vbCrLf + "50" + vbCrLf)
-        ms.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""COBControl29477:lstMyImages:_ctl" + ImageIndex.ToString() + ":btnImage.y""" + vbCrLf + vbCrLf + "50" + vbCrLf)
-        ms.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""FooterControl:hidNavigationName""" + vbCrLf + vbCrLf + "Eigene Bilder" + vbCrLf)
-        ms.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""FooterControl:hidMailToFriendUrl""" + vbCrLf + vbCrLf + "youth/eigene_bilder-de.aspx" + vbCrLf)
-        ms.Append("--" + randomboundary + "--" + vbCrLf)
+        formdata.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""__VIEWSTATE_SCM""" + vbCrLf + vbCrLf + "8" + vbCrLf)
+        formdata.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""__VIEWSTATE""" + vbCrLf + vbCrLf + "" + vbCrLf)
+        formdata.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""COBControl29466:FileInputBox""; filename=""""" + vbCrLf + "Content-type: application/octet-stream" + vbCrLf + vbCrLf + "" + vbCrLf)
+        formdata.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""COBControl29477:lstMyImages:_ctl" + ImageIndex.ToString() + ":btnImage.x""" + vbCrLf + vbCrLf + "50" + vbCrLf)
+        formdata.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""COBControl29477:lstMyImages:_ctl" + ImageIndex.ToString() + ":btnImage.y""" + vbCrLf + vbCrLf + "50" + vbCrLf)
+        formdata.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""FooterControl:hidNavigationName""" + vbCrLf + vbCrLf + "Eigene Bilder" + vbCrLf)
+        formdata.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""FooterControl:hidMailToFriendUrl""" + vbCrLf + vbCrLf + "youth/eigene_bilder-de.aspx" + vbCrLf)
+        formdata.Append("--" + randomboundary + "--" + vbCrLf)
 
-        res = SendPOST("https://www.swisscom-mobile.ch/youth/eigene_bilder-de.aspx?ffredir=true", html, "https://www.swisscom-mobile.ch/youth/eigene_bilder-de.aspx?ffredir=true", ms.ToString, Nothing, "multipart/form-data; boundary=" + randomboundary)
+        res = SendPOST("https://www.swisscom-mobile.ch/youth/eigene_bilder-de.aspx?ffredir=true", html, "https://www.swisscom-mobile.ch/youth/eigene_bilder-de.aspx?ffredir=true", formdata.ToString, Nothing, "multipart/form-data; boundary=" + randomboundary)
         If res Is Nothing Then
             Return step_p
         End If
@@ -673,16 +671,16 @@ Public Class xtraSMS
 
         UpdateStatus(SMSStatus.Deleting_image)
 
-        ms = New StringBuilder
-        ms.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""__VIEWSTATE_SCM""" + vbCrLf + vbCrLf + "9" + vbCrLf)
-        ms.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""__VIEWSTATE""" + vbCrLf + vbCrLf + "" + vbCrLf)
-        ms.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""COBControl29466:FileInputBox""; filename=""""" + vbCrLf + "Content-type: application/octet-stream" + vbCrLf + vbCrLf + "" + vbCrLf)
-        ms.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""COBControl29477:btnDeleteImage""" + vbCrLf + vbCrLf + "Bild löschen" + vbCrLf)
-        ms.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""FooterControl:hidNavigationName""" + vbCrLf + vbCrLf + "Eigene Bilder" + vbCrLf)
-        ms.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""FooterControl:hidMailToFriendUrl""" + vbCrLf + vbCrLf + "youth/eigene_bilder-de.aspx" + vbCrLf)
-        ms.Append("--" + randomboundary + "--" + vbCrLf)
+        formdata = New StringBuilder
+        formdata.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""__VIEWSTATE_SCM""" + vbCrLf + vbCrLf + "9" + vbCrLf)
+        formdata.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""__VIEWSTATE""" + vbCrLf + vbCrLf + "" + vbCrLf)
+        formdata.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""COBControl29466:FileInputBox""; filename=""""" + vbCrLf + "Content-type: application/octet-stream" + vbCrLf + vbCrLf + "" + vbCrLf)
+        formdata.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""COBControl29477:btnDeleteImage""" + vbCrLf + vbCrLf + "Bild löschen" + vbCrLf)
+        formdata.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""FooterControl:hidNavigationName""" + vbCrLf + vbCrLf + "Eigene Bilder" + vbCrLf)
+        formdata.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""FooterControl:hidMailToFriendUrl""" + vbCrLf + vbCrLf + "youth/eigene_bilder-de.aspx" + vbCrLf)
+        formdata.Append("--" + randomboundary + "--" + vbCrLf)
 
-        res = SendPOST("https://www.swisscom-mobile.ch/youth/eigene_bilder-de.aspx?ffredir=true", html, "https://www.swisscom-mobile.ch/youth/eigene_bilder-de.aspx?ffredir=true", ms.ToString, Nothing, "multipart/form-data; boundary=" + randomboundary)
+        res = SendPOST("https://www.swisscom-mobile.ch/youth/eigene_bilder-de.aspx?ffredir=true", html, "https://www.swisscom-mobile.ch/youth/eigene_bilder-de.aspx?ffredir=true", formdata.ToString, Nothing, "multipart/form-data; boundary=" + randomboundary)
         If res Is Nothing Then
             Return step_p
         End If
@@ -691,16 +689,16 @@ Public Class xtraSMS
 
         UpdateStatus(SMSStatus.Confirming_deletion)
 
-        ms = New StringBuilder
-        ms.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""__VIEWSTATE_SCM""" + vbCrLf + vbCrLf + "10" + vbCrLf)
-        ms.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""__VIEWSTATE""" + vbCrLf + vbCrLf + "" + vbCrLf)
-        ms.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""COBControl29466:FileInputBox""; filename=""""" + vbCrLf + "Content-type: application/octet-stream" + vbCrLf + vbCrLf + "" + vbCrLf)
-        ms.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""COBControl29477:btnDeleteYes""" + vbCrLf + vbCrLf + "Ja" + vbCrLf)
-        ms.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""FooterControl:hidNavigationName""" + vbCrLf + vbCrLf + "Eigene Bilder" + vbCrLf)
-        ms.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""FooterControl:hidMailToFriendUrl""" + vbCrLf + vbCrLf + "youth/eigene_bilder-de.aspx" + vbCrLf)
-        ms.Append("--" + randomboundary + "--" + vbCrLf)
+        formdata = New StringBuilder
+        formdata.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""__VIEWSTATE_SCM""" + vbCrLf + vbCrLf + "10" + vbCrLf)
+        formdata.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""__VIEWSTATE""" + vbCrLf + vbCrLf + "" + vbCrLf)
+        formdata.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""COBControl29466:FileInputBox""; filename=""""" + vbCrLf + "Content-type: application/octet-stream" + vbCrLf + vbCrLf + "" + vbCrLf)
+        formdata.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""COBControl29477:btnDeleteYes""" + vbCrLf + vbCrLf + "Ja" + vbCrLf)
+        formdata.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""FooterControl:hidNavigationName""" + vbCrLf + vbCrLf + "Eigene Bilder" + vbCrLf)
+        formdata.Append("--" + randomboundary + vbCrLf + "Content-Disposition: form-data; name=""FooterControl:hidMailToFriendUrl""" + vbCrLf + vbCrLf + "youth/eigene_bilder-de.aspx" + vbCrLf)
+        formdata.Append("--" + randomboundary + "--" + vbCrLf)
 
-        res = SendPOST("https://www.swisscom-mobile.ch/youth/eigene_bilder-de.aspx?ffredir=true", html, "https://www.swisscom-mobile.ch/youth/eigene_bilder-de.aspx?ffredir=true", ms.ToString, Nothing, "multipart/form-data; boundary=" + randomboundary)
+        res = SendPOST("https://www.swisscom-mobile.ch/youth/eigene_bilder-de.aspx?ffredir=true", html, "https://www.swisscom-mobile.ch/youth/eigene_bilder-de.aspx?ffredir=true", formdata.ToString, Nothing, "multipart/form-data; boundary=" + randomboundary)
         If res Is Nothing Then
             Return step_p
         End If
